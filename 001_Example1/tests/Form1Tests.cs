@@ -70,10 +70,9 @@ namespace Example1
 			}
 		}
 
-		private Control Click(string name)
+		private void Click(string name)
 		{
 			((Button)form.Controls[name]).PerformClick();
-			return form.Controls[name];
 		}
 
 		private void AssertOpen(bool open)

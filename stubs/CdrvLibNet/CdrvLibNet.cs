@@ -7,6 +7,7 @@ using System.Drawing;
 using System.IO;
 using System.IO.Ports;
 using System.Text;
+using System.Threading;
 using System.Windows.Forms;
 
 namespace WCSC.Commdrv
@@ -98,15 +99,91 @@ namespace WCSC.Commdrv
 			return input == null ? 0 : input.Read(buffer, 0, length);
 		}
 
-		// Not written yet: file transfer is handed on to lrzsz in a later change.
+		/// <summary>
+		/// Sends the file by ZModem, handed on to lrzsz's sz.
+		/// </summary>
 		public CommStatus SendFiles(FileXferProt protocol, string fileName, bool unused)
 		{
-			return CommStatus.CsXferFailed;
+			return Transfer(new ProcessStartInfo("sz", "\"" + fileName + "\""));
 		}
 
+		/// <summary>
+		/// Receives by ZModem with lrzsz's rz into the named folder, or the folder the named file is
+		/// in (the current folder for an empty name); files keep the names the sender gives.
+		/// </summary>
 		public CommStatus ReceiveFiles(FileXferProt protocol, string fileName, bool unused)
 		{
-			return CommStatus.CsXferFailed;
+			string folder = fileName == "" || Directory.Exists(fileName) ? fileName : Path.GetDirectoryName(fileName);
+			return Transfer(new ProcessStartInfo("rz") { WorkingDirectory = folder });
+		}
+
+		/// <summary>
+		/// Runs the transfer program, pumping bytes both ways between it and the port until it exits.
+		/// </summary>
+		private CommStatus Transfer(ProcessStartInfo start)
+		{
+			if (output == null)
+				return CommStatus.CsNotOpen;
+			start.UseShellExecute = false;
+			start.RedirectStandardInput = true;
+			start.RedirectStandardOutput = true;
+			Process process;
+			try
+			{
+				process = Process.Start(start);
+			}
+			catch (Exception)
+			{
+				return CommStatus.CsXferFailed;
+			}
+			using (process)
+			{
+				Stream toProcess = process.StandardInput.BaseStream;
+				Thread toPort = new Thread(() => Pump(process.StandardOutput.BaseStream, output));
+				toPort.Start();
+				byte[] buffer = new byte[4096];
+				int count;
+				try
+				{
+					while (!process.HasExited)
+					{
+						if ((count = GetPacket(buffer, buffer.Length)) == 0)
+							Thread.Sleep(10);
+						else
+						{
+							toProcess.Write(buffer, 0, count);
+							toProcess.Flush();
+						}
+					}
+				}
+				catch (IOException)
+				{
+					// The program has gone, or the port failed; its exit code gives the result.
+				}
+				process.WaitForExit();
+				toPort.Join();
+				return process.ExitCode == 0 ? CommStatus.CsOK : CommStatus.CsXferFailed;
+			}
+		}
+
+		/// <summary>
+		/// Copies until the source ends, flushing each chunk; a write that fails ends it too.
+		/// </summary>
+		private static void Pump(Stream from, Stream to)
+		{
+			byte[] buffer = new byte[4096];
+			int count;
+			try
+			{
+				while ((count = from.Read(buffer, 0, buffer.Length)) > 0)
+				{
+					to.Write(buffer, 0, count);
+					to.Flush();
+				}
+			}
+			catch (IOException)
+			{
+			}
 		}
 
 		private CommStatus Write(byte[] bytes)

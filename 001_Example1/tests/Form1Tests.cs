@@ -89,6 +89,24 @@ namespace Example1
 			AssertOpen(true);
 		}
 
+		// Runs a ZModem program on the other end of the cable, in the given folder.
+		private Process OtherEnd(string command, string folder)
+		{
+			return Process.Start(new ProcessStartInfo("sh", "-c \"exec " + command + " <" + otherLink + " >" + otherLink + "\"") { WorkingDirectory = folder, UseShellExecute = false });
+		}
+
+		// A new temporary folder and, when asked, a file in it of a few kilobytes of every byte value.
+		private static string NewFolder(string fileName = null)
+		{
+			string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName;
+			byte[] data = new byte[5000];
+			for (int i = 0; i < data.Length; i++)
+				data[i] = (byte)(i * 7);
+			if (fileName != null)
+				File.WriteAllBytes(Path.Combine(folder, fileName), data);
+			return folder;
+		}
+
 		[Fact]
 		public void StartsClosedThenOpensAndClosesThePort()
 		{
@@ -128,6 +146,46 @@ namespace Example1
 			other.Flush();
 			WaitFor(() => form.Controls["CommWindow"].Text != "");
 			Assert.Equal(new[] { "A", "." }, ((TextBox)form.Controls["CommWindow"]).Lines);
+		}
+
+		[Fact]
+		public void ZmodemSendPutsTheChosenFileAtTheOtherEnd()
+		{
+			string sent = NewFolder("sent.bin");
+			string received = NewFolder();
+			OpenPort();
+			Process rz = OtherEnd("rz", received);
+			answers.Enqueue(Path.Combine(sent, "sent.bin"));
+			Click("ZModemSend");
+			rz.WaitForExit();
+			Assert.Empty(messages);
+			Assert.Equal(File.ReadAllBytes(Path.Combine(sent, "sent.bin")), File.ReadAllBytes(Path.Combine(received, "sent.bin")));
+			AssertOpen(true);
+		}
+
+		[Fact]
+		public void ZmodemReceiveSavesTheOtherEndsFileInTheChosenFolder()
+		{
+			string sent = NewFolder("sent.bin");
+			string received = NewFolder();
+			OpenPort();
+			Process sz = OtherEnd("sz sent.bin", sent);
+			answers.Enqueue(received);
+			Click("ZModemReceive");
+			sz.WaitForExit();
+			Assert.Empty(messages);
+			Assert.Equal(File.ReadAllBytes(Path.Combine(sent, "sent.bin")), File.ReadAllBytes(Path.Combine(received, "sent.bin")));
+		}
+
+		[Fact]
+		public void CancelledSendDialogSendsNothing()
+		{
+			OpenPort();
+			answers.Enqueue(null);
+			Click("ZModemSend");
+			Assert.Equal(0, other.Read(new byte[1], 0, 1));
+			Assert.Empty(messages);
+			AssertOpen(true);
 		}
 	}
 }

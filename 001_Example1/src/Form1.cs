@@ -249,9 +249,10 @@ namespace Example1
 		{
 			SaveFileDialog cFileDlg	= new SaveFileDialog();
 			cFileDlg.ValidateNames = false;
-			// The dialog result is not checked, so a cancelled dialog still starts a receive with
-			// an empty name.
 			cFileDlg.ShowDialog();
+			// An empty name means the dialog was cancelled, so nothing is locked or received.
+			if (cFileDlg.FileName == "")
+				return;
 			ZModemSend.Enabled = false;
 			ZModemReceive.Enabled = false;
 			OpenClosePort.Enabled = false;

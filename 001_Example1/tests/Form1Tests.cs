@@ -178,11 +178,13 @@ namespace Example1
 		}
 
 		[Fact]
-		public void CancelledSendDialogSendsNothing()
+		public void CancelledFileDialogsTransferNothing()
 		{
 			OpenPort();
 			answers.Enqueue(null);
 			Click("ZModemSend");
+			answers.Enqueue(null);
+			Click("ZModemReceive");
 			Assert.Equal(0, other.Read(new byte[1], 0, 1));
 			Assert.Empty(messages);
 			AssertOpen(true);

@@ -20,10 +20,10 @@ Public Class Form1
             Dim resp As CdrvLibNet.CommStatus
 
             resp = Port.OpenComPortDialog(1 * 1024, 1 * 1024)
-            If resp <> 0 Then
+            If resp <> CdrvLibNet.CommStatus.CsOK Then
                 MessageBox.Show("Error Opening Port")
             Else
-                ' Reached only when CommStatus is zero, so a failed open leaves the button ready
+                ' Reached only when the status is CsOK, so a failed open leaves the button ready
                 ' to open again.
                 OpenClose.Text = "&ClosePort"
             End If
@@ -44,7 +44,7 @@ Public Class Form1
         ' Cancel returns an empty string, which is still sent.
         outval = InputBox("String to output")
         resp = Port.PutString(outval)
-        If resp <> 0 Then
+        If resp <> CdrvLibNet.CommStatus.CsOK Then
             MsgBox("Error sending string")
         End If
     End Sub

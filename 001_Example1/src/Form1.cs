@@ -185,7 +185,7 @@ namespace Example1
 		{
 			// Every typed key goes to the port; the window is read-only, so echo comes only from
 			// received data.
-			Port.PutByte((int)e.KeyChar);
+			Port.PutByte(e.KeyChar);
 		}
 
 		/// <summary>
@@ -234,8 +234,7 @@ namespace Example1
 			CdrvLibNet.CommStatus	eStatus;
 			if ((eStatus = Port.SendFiles ( CdrvLibNet.FileXferProt.WCP_FILEXFER_ZMODEM, cFileDlg.FileName, true)) != CdrvLibNet.CommStatus.CsOK)
 			{
-				String aError = "Send File Transfer Error =>" + eStatus;
-				MessageBox.Show (aError);
+				MessageBox.Show ("Send File Transfer Error =>" + eStatus);
 			}
 
 			ZModemSend.Enabled = true;
@@ -262,8 +261,7 @@ namespace Example1
 			CdrvLibNet.CommStatus	eStatus;
 			if ((eStatus = Port.ReceiveFiles ( CdrvLibNet.FileXferProt.WCP_FILEXFER_ZMODEM, cFileDlg.FileName, true)) != CdrvLibNet.CommStatus.CsOK)
 			{
-				String aError = "Receive File Transfer Error =>" + eStatus;
-				MessageBox.Show (aError);
+				MessageBox.Show ("Receive File Transfer Error =>" + eStatus);
 			}
 
 			ZModemSend.Enabled = true;
